@@ -151,8 +151,8 @@ Public Class Form1
         Dim sz As System.Drawing.Size = ClientSize
         sz = New Drawing.Size(sz.Width, ClientSize.Height)
 
-        ' One 10-pixel step per file plus one for the total row, e.g. two files give 24 + 30 = 54.
-        sz.Height = 24 + 10 * (instancecount + 1)
+        ' One 12-pixel step per file plus one for the total row, e.g. two files give 24 + 36 = 60.
+        sz.Height = 24 + 12 * (instancecount + 1)
 
         ' The 162 pixels hold the five number columns, which are spaced 30 pixels apart after the
         ' bar.
@@ -210,7 +210,7 @@ Public Class Form1
             g.DrawString(s, font, solidBrush, 1, y)
             g.FillRectangle(Brushes.LightGray, offsx, y + 3, maxwid, 10)
 
-            If instances(c).CurrentUsage <> 0 Then
+            If instances(c).CurrentSize <> 0 Then
                 ' Because maxwid is 100, the percentage is also the red bar's width, e.g. 512 of
                 ' 2048 MB gives 25 pixels.
                 perc = CInt(instances(c).CurrentUsage / instances(c).CurrentSize * 100)

@@ -89,6 +89,14 @@ Public Class FormTests
         End Using
     End Function
 
+    Private Sub WaitForRefresh()
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        While sw.ElapsedMilliseconds < 2000
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+    End Sub
+
     <Fact>
     Public Sub Start_OpensToolWindowSizedToWidestNameAndRows()
         Dim a As String = PageFile("a.sys", 256)
@@ -99,7 +107,7 @@ Public Class FormTests
 
         Dim nameWidth As Single = form.CreateGraphics().MeasureString(b, New Font("Courier New", 8)).Width
         Assert.Equal("Page File Monitor", form.Text)
-        Assert.Equal(New Size(CInt(nameWidth + 5) + 100 + 162, 24 + 10 * 3), form.ClientSize)
+        Assert.Equal(New Size(CInt(nameWidth + 5) + 100 + 162, 24 + 12 * 3), form.ClientSize)
     End Sub
 
     <Fact>
@@ -136,13 +144,36 @@ Public Class FormTests
         ShowForm()
 
         WriteSwaps(a & " 1024 256")
-        Dim sw As Stopwatch = Stopwatch.StartNew()
-        While sw.ElapsedMilliseconds < 2000
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
+        WaitForRefresh()
 
         Assert.Equal({a, 1024, 1024, 1024, 256, 512}, Row(0))
         Assert.Equal({25, 50}, Bar(12))
+    End Sub
+
+    <Fact>
+    Public Sub SixRows_WholeTotalsBarInsideWindow()
+        Dim rows(5) As String
+        For c As Integer = 0 To 5
+            rows(c) = PageFile(c & ".sys", 256 * (c + 1)) & " " & 256 * (c + 1) & " 0"
+        Next
+        WriteSwaps(rows)
+
+        ShowForm()
+
+        ' The totals bar is drawn from y + 3 to y + 12.
+        Assert.True(14 + 12 * 6 + 12 < form.ClientSize.Height)
+    End Sub
+
+    <Fact>
+    Public Sub UsageFallenToZero_PeakLineStaysAtPeak()
+        Dim a As String = PageFile("a.sys", 512)
+        WriteSwaps(a & " 512 128")
+        ShowForm()
+
+        WriteSwaps(a & " 512 0")
+        WaitForRefresh()
+
+        Assert.Equal({a, 512, 512, 512, 0, 128}, Row(0))
+        Assert.Equal({0, 25}, Bar(12))
     End Sub
 End Class
