@@ -59,11 +59,9 @@ Namespace System.Management
         ''' </summary>
         Shared peaks As New Dictionary(Of String, Integer)
 
-        Dim scope As ManagementScope
         Dim query As ObjectQuery
 
         Public Sub New(ByVal scope As ManagementScope, ByVal query As ObjectQuery)
-            Me.scope = scope
             Me.query = query
         End Sub
 
@@ -93,10 +91,8 @@ Namespace System.Management
 
                 Dim row As New ManagementObject
                 Dim usage As Integer = CInt(CLng(f(3)) \ 1024)
-                SyncLock peaks
-                    If Not peaks.ContainsKey(f(0)) OrElse peaks(f(0)) < usage Then peaks(f(0)) = usage
-                    row.Properties("PeakUsage") = peaks(f(0))
-                End SyncLock
+                If Not peaks.ContainsKey(f(0)) OrElse peaks(f(0)) < usage Then peaks(f(0)) = usage
+                row.Properties("PeakUsage") = peaks(f(0))
                 row.Properties("Name") = f(0)
                 row.Properties("AllocatedBaseSize") = CInt(CLng(f(2)) \ 1024)
                 row.Properties("CurrentUsage") = usage
