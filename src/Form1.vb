@@ -75,6 +75,9 @@ Public Class Form1
 
             c = c + 1
         Next
+
+        moReturnCollection.Dispose()
+        mSearcher.Dispose()
     End Sub
 
 
@@ -258,6 +261,10 @@ Public Class Form1
 
         g.FillRectangle(Brushes.Red, offsx, y + 3, perc, 10)
         g.DrawLine(Pens.Blue, offsx + p, y + 3, offsx + p, y + 12)
+
+        sf.Dispose()
+        solidBrush.Dispose()
+        font.Dispose()
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick

@@ -40,6 +40,8 @@ Namespace System.Management
     End Class
 
     Public Class ManagementObjectCollection
+        Implements IDisposable
+
         Friend ReadOnly Rows As New List(Of ManagementObject)
 
         Public ReadOnly Property Count As Integer
@@ -51,9 +53,15 @@ Namespace System.Management
         Public Function GetEnumerator() As List(Of ManagementObject).Enumerator
             Return Rows.GetEnumerator()
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Rows.Clear()
+        End Sub
     End Class
 
     Public Class ManagementObjectSearcher
+        Implements IDisposable
+
         ''' <summary>
         ''' Highest usage in MB read per page file name since the program started.
         ''' </summary>
@@ -63,6 +71,12 @@ Namespace System.Management
 
         Public Sub New(ByVal scope As ManagementScope, ByVal query As ObjectQuery)
             Me.query = query
+        End Sub
+
+        ''' <summary>
+        ''' Nothing to release: the rows are read from files, which are closed after each query.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Public Function [Get]() As ManagementObjectCollection
