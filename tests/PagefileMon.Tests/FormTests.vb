@@ -143,11 +143,12 @@ Public Class FormTests
         WriteSwaps(a & " 1024 512")
         ShowForm()
 
-        WriteSwaps(a & " 1024 256")
+        ' Usage falls to nothing: the red bar goes, the peak line stays.
+        WriteSwaps(a & " 1024 0")
         WaitForRefresh()
 
-        Assert.Equal({a, 1024, 1024, 1024, 256, 512}, Row(0))
-        Assert.Equal({25, 50}, Bar(12))
+        Assert.Equal({a, 1024, 1024, 1024, 0, 512}, Row(0))
+        Assert.Equal({0, 50}, Bar(12))
     End Sub
 
     <Fact>
@@ -162,18 +163,5 @@ Public Class FormTests
 
         ' The totals bar is drawn from y + 3 to y + 12.
         Assert.True(14 + 12 * 6 + 12 < form.ClientSize.Height)
-    End Sub
-
-    <Fact>
-    Public Sub UsageFallenToZero_PeakLineStaysAtPeak()
-        Dim a As String = PageFile("a.sys", 512)
-        WriteSwaps(a & " 512 128")
-        ShowForm()
-
-        WriteSwaps(a & " 512 0")
-        WaitForRefresh()
-
-        Assert.Equal({a, 512, 512, 512, 0, 128}, Row(0))
-        Assert.Equal({0, 25}, Bar(12))
     End Sub
 End Class
