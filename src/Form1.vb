@@ -152,7 +152,6 @@ Public Class Form1
         globaloffsx = maxstrsize
 
         Dim sz As System.Drawing.Size = ClientSize
-        sz = New Drawing.Size(sz.Width, ClientSize.Height)
 
         ' One 12-pixel step per file plus one for the total row, e.g. two files give 24 + 36 = 60.
         sz.Height = 24 + 12 * (instancecount + 1)
